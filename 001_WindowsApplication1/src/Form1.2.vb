@@ -1,0 +1,83 @@
+Imports UDAserver
+
+Public Class Form1
+    Private UDA As New UDAs
+
+    Public Sub New()
+        MyBase.New()
+
+        'この呼び出しは、Windows フォーム デザイナで必要です。
+        InitializeComponent()
+    End Sub
+
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Navigation, save and delete stay off until Connect has bound the result set.
+        btnPre.Enabled = False
+        btnNext.Enabled = False
+        btnUPD.Enabled = False
+        btnDEL.Enabled = False
+    End Sub
+
+    Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
+        ' Disabling first also blocks a second click, which would add a second binding to the same
+        ' Text property and fail.
+        btnConnect.Enabled = False
+
+        Dim ConStr As String
+        ConStr = "Data Source=localhost;" & _
+                 "Initial Catalog=pubs;" & _
+                 "user id=sa;" & _
+                 "password="
+        UDA.Open(ConStr)
+
+        UDA.GetResultSet("authors", "SELECT au_id,au_fname,au_lname FROM authors")
+
+        ' All three bindings use the same DataSet and "authors" path, so they share one position
+        ' and always show the same row. The table name must match GetResultSet.
+        txtAuid.DataBindings.Add(New Binding("Text", UDA.DataSet, "authors.au_id"))
+        txtFname.DataBindings.Add(New Binding("Text", UDA.DataSet, "authors.au_fname"))
+        txtLname.DataBindings.Add(New Binding("Text", UDA.DataSet, "authors.au_lname"))
+
+        btnPre.Enabled = True
+        btnNext.Enabled = True
+        btnUPD.Enabled = True
+        btnDEL.Enabled = True
+
+    End Sub
+
+    Private Sub btnPre_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPre.Click
+        UDA.MovePrevious("authors")
+        If UDA.BOF("authors") = True Then _
+            MsgBox("最初のレコードです")
+    End Sub
+
+    Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
+        UDA.MoveNext("authors")
+        If UDA.EOF("authors") = True Then _
+           MsgBox("最後のレコードです")
+    End Sub
+
+    Private Sub btnUPD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUPD.Click
+        UDA.Update("authors")
+        MsgBox(UDA.Command.CommandText & vbCrLf & "上記のTransact-SQLが実行されました。")
+    End Sub
+
+    Private Sub btnDEL_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDEL.Click
+        UDA.Delete("authors")
+        MsgBox(UDA.Command.CommandText & vbCrLf & "上記のTransact-SQLが実行されました。")
+    End Sub
+
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+        Dim sName As String
+        ' Connect stays disabled once clicked, so this marks that a connection was opened; without
+        ' a connection there is nothing to release.
+        If btnConnect.Enabled = False Then
+            sName = "authors"
+            UDA.ReleaseResult(sName)
+            UDA.ReleaseAllResult()
+            UDA.Close()
+        End If
+    End Sub
+
+
+End Class
