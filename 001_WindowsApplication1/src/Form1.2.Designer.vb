@@ -12,11 +12,15 @@ Partial Class Form1
     End Sub
 
     ' Windows フォーム デザイナで必要です。
+    Private components As System.ComponentModel.IContainer
 
     ' メモ: 以下のプロシージャは Windows フォーム デザイナで必要です。
     ' Windows フォーム デザイナを使用して変更できます。
     ' コード エディタを使って変更しないでください。
     Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents btnPre As System.Windows.Forms.Button
+    Friend WithEvents btnNext As System.Windows.Forms.Button
+    Friend WithEvents btnConnect As System.Windows.Forms.Button
     Friend WithEvents txtFname As System.Windows.Forms.TextBox
     Friend WithEvents txtAuid As System.Windows.Forms.TextBox
     Friend WithEvents txtLname As System.Windows.Forms.TextBox
