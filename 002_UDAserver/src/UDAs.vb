@@ -88,7 +88,7 @@ Public Class UDAs
     Public Sub MovePrevious(ByVal TableName As String)
         '移動すると必ずEOFはFalse
         Dim i As Integer
-        For i = 0 To UBound(BOF_EOF) - 1
+        For i = 0 To UBound(BOF_EOF)
             If BOF_EOF(i).TableName = TableName Then
                 BOF_EOF(i).EOF_value = False
                 Exit For
@@ -118,7 +118,7 @@ Public Class UDAs
 
     Public Sub MoveNext(ByVal TableName As String)
         Dim i As Integer
-        For i = 0 To UBound(BOF_EOF) - 1
+        For i = 0 To UBound(BOF_EOF)
             If BOF_EOF(i).TableName = TableName Then
                 BOF_EOF(i).BOF_value = False
                 Exit For
@@ -161,7 +161,7 @@ Public Class UDAs
 
     Public Sub Move(ByVal TableName As String, ByVal n As Integer)
         Dim i As Integer
-        For i = 0 To UBound(BOF_EOF) - 1
+        For i = 0 To UBound(BOF_EOF)
             If BOF_EOF(i).TableName = TableName Then
                 BOF_EOF(i).BOF_value = False
                 BOF_EOF(i).EOF_value = False
@@ -197,7 +197,7 @@ Public Class UDAs
 
     Public Sub MoveFirst(ByVal TableName As String)
         Dim i As Integer
-        For i = 0 To UBound(BOF_EOF) - 1
+        For i = 0 To UBound(BOF_EOF)
             If BOF_EOF(i).TableName = TableName Then
                 BOF_EOF(i).BOF_value = False
                 BOF_EOF(i).EOF_value = False
@@ -221,7 +221,7 @@ Public Class UDAs
     End Sub
     Public Sub MoveLast(ByVal TableName As String)
         Dim i As Integer
-        For i = 0 To UBound(BOF_EOF) - 1
+        For i = 0 To UBound(BOF_EOF)
             If BOF_EOF(i).TableName = TableName Then
                 BOF_EOF(i).BOF_value = False
                 BOF_EOF(i).EOF_value = False
