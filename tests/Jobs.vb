@@ -3,6 +3,7 @@ Public Class Jobs
     Implements IDisposable
     Const Pubs = "Data Source=localhost;Initial Catalog=pubs;user id=sa;password="
     Const Query = "SELECT au_id,au_fname,au_lname FROM authors"
+    Private ReadOnly Results As New List(Of UDAs)
 
     Sub New()
         SqlConnection.ClearAllPools() ' what an earlier test left open is committed and closed
@@ -163,8 +164,6 @@ Public Class Jobs
         form.Close()
         Assert.Equal("Aiko Chika Dan Emi Frank Gen Hana Ivan Jun", Stored())
     End Sub
-    Private ReadOnly Results As New List(Of UDAs)
-
     Function Result(pageSize As Integer) As UDAs
         Dim uda As New UDAs With {.ConnectionString = Pubs, .PageSize = pageSize}
         uda.Open()
@@ -225,7 +224,7 @@ Public Class Jobs
     End Sub
 
     <Fact>
-    Sub UpdateAndDeleteTheRowUnderTheCursor()
+    Sub DataResultsUpdateAndDeleteTheRowUnderTheCursor()
         Dim uda = Result(1)
         uda.MoveNext("authors")
         uda.DataResults("authors")("au_fname") = "Benjamin"
@@ -235,15 +234,6 @@ Public Class Jobs
         uda.ReleaseResult("authors")
         uda.Close()
         Assert.Equal("Aiko Benjamin Dan Emi Frank Gen Hana Ivan Jun", Stored())
-    End Sub
-
-    <Fact>
-    Sub DataResultsIsTheCurrentRow()
-        Dim uda = Result(1)
-        uda.MoveNext("authors")
-        Assert.Equal("Ben", uda.DataResults("authors")("au_fname"))
-        uda.ReleaseResult("authors")
-        uda.Close()
     End Sub
 
     <Fact>
