@@ -38,7 +38,7 @@ Class Session
                 Select Case ReadMessage(data)
                     Case &H12 : Send({0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 0, 0, 0, 0, 2}) ' PRELOGIN: no encryption
                     Case &H10 : Login(data)
-                    Case 1 : Execute(Encoding.Unicode.GetString(data, BitConverter.ToInt32(data, 0), data.Length - BitConverter.ToInt32(data, 0)), Nothing, DoneToken)
+                    Case 1 : Execute(Encoding.Unicode.GetString(data).Substring(BitConverter.ToInt32(data, 0) \ 2), Nothing, DoneToken) ' SQL batch
                     Case 3 : Rpc(data)
                 End Select
             Loop
