@@ -1,7 +1,7 @@
 ' The jobs of the two programs and of the library, each from the rows of pubs.sql.
 Public Class Jobs
     Implements IDisposable
-    Const Pubs = "Data Source=localhost;Initial Catalog=pubs;user id=sa;password="
+    Shared ReadOnly Pubs As String = ConfigurationManager.ConnectionStrings("pubs").ConnectionString
     Const Query = "SELECT au_id,au_fname,au_lname FROM authors"
     Private ReadOnly Results As New List(Of UDAs)
 
@@ -55,6 +55,10 @@ Public Class Jobs
         Return text
     End Function
 
+    Function Library(form As Form) As UDAs
+        Return form.GetType().GetField("UDA", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
+    End Function
+
     ' The first names in a table, in its order.
     Function Names(table As DataTable) As String
         Return String.Join(" ", table.Rows.Cast(Of DataRow).Select(Function(row) row("au_fname")))
@@ -79,6 +83,7 @@ Public Class Jobs
         Dim form = Connect("WindowsApplication1.exe")
         Assert.Equal("Aiko Ben Chika Dan", Grid(form))
         Assert.True(form.Controls("btnNext").Enabled And form.Controls("btnPre").Enabled And form.Controls("btnFirst").Enabled And form.Controls("btnLast").Enabled)
+        Assert.Contains("user id=tester", Library(form).DBConnection.ConnectionString) ' the login of App.config
         form.Close()
     End Sub
 
@@ -115,7 +120,7 @@ Public Class Jobs
     <InlineData("Form1.2.exe")>
     Sub ClosingReleasesTheResultAndTheConnection(program As String)
         Dim form = Connect(program)
-        Dim uda As UDAs = form.GetType().GetField("UDA", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
+        Dim uda = Library(form)
         form.Close()
         Assert.Null(uda.DataSet)
         Assert.Equal(ConnectionState.Closed, uda.DBConnection.State)
@@ -126,6 +131,7 @@ Public Class Jobs
         Dim form = Connect("Form1.2.exe")
         Assert.Equal("111-11-1001 Aiko Tanaka", form.Controls("txtAuid").Text & " " & form.Controls("txtFname").Text & " " & form.Controls("txtLname").Text)
         Assert.True(form.Controls("btnUPD").Enabled And form.Controls("btnDEL").Enabled)
+        Assert.Contains("user id=tester", Library(form).DBConnection.ConnectionString)
         form.Close()
     End Sub
     <Fact>

@@ -24,10 +24,7 @@ Public Class Form1
         btnConnect.Enabled = False
 
         Dim ConStr As String
-        ConStr = "Data Source=localhost;" & _
-                 "Initial Catalog=pubs;" & _
-                 "user id=sa;" & _
-                 "password="
+        ConStr = System.Configuration.ConfigurationManager.ConnectionStrings("pubs").ConnectionString
         UDA.Open(ConStr)
 
         UDA.GetResultSet("authors", "SELECT au_id,au_fname,au_lname FROM authors")

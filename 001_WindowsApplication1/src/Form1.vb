@@ -42,7 +42,7 @@ Partial Public Class Form1
         btnConnect.Enabled = False
         '2)データベースへの接続
         Dim dbName As String
-        dbName = "Data Source=localhost;Initial Catalog=pubs;user id=sa;password="
+        dbName = System.Configuration.ConfigurationManager.ConnectionStrings("pubs").ConnectionString
         '3)データベースオープン
         UDA.Open(dbName)
 
