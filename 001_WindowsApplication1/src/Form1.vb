@@ -37,8 +37,8 @@ Partial Public Class Form1
 
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
 
-        ' btnConnect stays disabled after a click, and Form1_Closing reads that as the sign that a
-        ' connection was opened, so re-enabling it would skip the release on close.
+        ' btnConnect stays disabled after a click, and Form1_Closing reads that as the sign that
+        ' Connect was clicked, so re-enabling it would skip the release on close.
         btnConnect.Enabled = False
         '2)データベースへの接続
         Dim dbName As String
@@ -94,9 +94,10 @@ Partial Public Class Form1
         If btnConnect.Enabled = False Then
 
             ' The results are released while the connection is still open; Close comes last.
-            UDA.ReleaseResult("authors")
+            ' A failed Connect may have left no result or no connection.
+            If Not IsNothing(UDA.DataSet) Then UDA.ReleaseResult("authors")
             UDA.ReleaseAllResult()
-            UDA.Close()
+            If Not IsNothing(UDA.DBConnection) Then UDA.Close()
         End If
     End Sub
 
