@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Starts what the programs and the tests need in place of SQL Server: a private PostgreSQL cluster
-# with the database pubs (from 001_WindowsApplication1/pubs.sql) and the stand-in in SqlServer/, which
+# with the database pubs (from WindowsApplication1/pubs.sql) and the stand-in in SqlServer/, which
 # listens on localhost port 1433. Does nothing when all is already up.
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
@@ -15,7 +15,7 @@ fi
 if ! su postgres -c "$bin/pg_ctl -D $data status" >/dev/null; then
     su postgres -c "$bin/pg_ctl -D $data -l $data.log -w -o '-p $PGPORT -k /tmp -c listen_addresses=127.0.0.1' start" >/dev/null
     psql -qtc "SELECT 1 FROM pg_database WHERE datname = 'pubs'" | grep -q 1 || createdb pubs
-    PGOPTIONS="-c client_min_messages=warning" psql -q -d pubs -f "$here/../001_WindowsApplication1/pubs.sql"
+    PGOPTIONS="-c client_min_messages=warning" psql -q -d pubs -f "$here/../WindowsApplication1/pubs.sql"
 fi
 dotnet build -v q -nologo "$here/SqlServer" >/dev/null
 nohup dotnet "$here/SqlServer/bin/Debug/net10.0/SqlServer.dll" >/tmp/backend-sqlserver.log 2>&1 &
