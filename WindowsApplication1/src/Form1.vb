@@ -41,10 +41,10 @@ Partial Public Class Form1
         ' Connect was clicked, so re-enabling it would skip the release on close.
         btnConnect.Enabled = False
         '2)データベースへの接続
-        Dim dbName As String
-        dbName = System.Configuration.ConfigurationManager.ConnectionStrings("pubs").ConnectionString
+        Dim ConStr As String
+        ConStr = System.Configuration.ConfigurationManager.ConnectionStrings("pubs").ConnectionString
         '3)データベースオープン
-        UDA.Open(dbName)
+        UDA.Open(ConStr)
 
         '4)DataTableの作成
         UDA.GetResultSet("authors", "SELECT au_id,au_fname,au_lname FROM authors")
