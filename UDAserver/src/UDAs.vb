@@ -39,7 +39,7 @@ Public Class UDAs
         Command.CommandText = "DECLARE " & TableName & "_cursor CURSOR " & _
                     CursorType & " FOR " & sqlparam & " GO OPEN " & _
                     TableName & "_cursor"
-        Dim retval As Integer = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
         LastRowCount = PageSize
 
         ReDim Preserve BOF_EOF(UBound(BOF_EOF) + 1)
@@ -79,7 +79,7 @@ Public Class UDAs
                                     TableName & "_cursor"
                 LastRowCount = DataSet.Tables(TableName).Rows.Count
             End If
-            Dim retval As Integer = Command.ExecuteNonQuery()
+            Command.ExecuteNonQuery()
         End If
 
     End Sub
@@ -149,7 +149,7 @@ Public Class UDAs
                                         CStr(LastRowCount - 1) & " FROM " & _
                                         TableName & "_cursor"
                 End If
-                Dim retval As Integer = Command.ExecuteNonQuery()
+                Command.ExecuteNonQuery()
             End If
         Else
             BOF_EOF(i).EOF_value = False
@@ -216,7 +216,7 @@ Public Class UDAs
         If PageSize > 1 Then
             Command.CommandText = "FETCH FIRST FROM " & _
                             TableName & "_cursor"
-            Dim retval As Integer = Command.ExecuteNonQuery()
+            Command.ExecuteNonQuery()
         End If
     End Sub
     Public Sub MoveLast(ByVal TableName As String)
@@ -233,7 +233,7 @@ Public Class UDAs
         '一旦レコードセットの最終行に移動する
         Command.CommandText = "FETCH LAST FROM " & _
                         TableName & "_cursor"
-        Dim retval As Integer = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
         '最終行を含むレコードセットを取得するためにポインタを最終行より－1ページ
         '移動する。
         Command.CommandText = "FETCH RELATIVE -" & _
@@ -295,7 +295,7 @@ Public Class UDAs
                             UpdateSql & _
                             " WHERE CURRENT OF " & TableName & _
                             "_cursor"
-        Dim retval As Integer = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
         Command.Parameters.Clear()
 
     End Sub
@@ -309,7 +309,7 @@ Public Class UDAs
         Command.CommandText = "DELETE FROM " & TableName & _
                             " WHERE CURRENT OF " & TableName & _
                             "_cursor"
-        Dim retval As Integer = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
     End Sub
 
     Public Sub Close()
@@ -321,7 +321,7 @@ Public Class UDAs
         'DataSetの解放
         DataSet.Tables.Remove(TableName)
         Command.CommandText = "CLOSE " & TableName & "_cursor DEALLOCATE " & TableName & "_cursor"
-        Dim retval As Integer = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
     End Sub
 
     Public Sub ReleaseAllResult()
