@@ -65,12 +65,10 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Dim sName As String
         ' Connect stays disabled once clicked, so this marks that Connect was clicked; a failed
         ' Connect may have left no result or no connection to release.
         If btnConnect.Enabled = False Then
-            sName = "authors"
-            If Not IsNothing(UDA.DataSet) Then UDA.ReleaseResult(sName)
+            If Not IsNothing(UDA.DataSet) Then UDA.ReleaseResult("authors")
             UDA.ReleaseAllResult()
             If Not IsNothing(UDA.DBConnection) Then UDA.Close()
         End If
