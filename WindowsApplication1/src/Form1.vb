@@ -28,7 +28,7 @@ Partial Public Class Form1
         btnNext.Enabled = False
         btnFirst.Enabled = False
         btnLast.Enabled = False
-        '1)Page Sizeの設定
+        'Page Sizeの設定
 
         UDA.PageSize = 4
 
@@ -40,16 +40,16 @@ Partial Public Class Form1
         ' btnConnect stays disabled after a click, and Form1_Closing reads that as the sign that
         ' Connect was clicked, so re-enabling it would skip the release on close.
         btnConnect.Enabled = False
-        '2)データベースへの接続
+        'データベースへの接続
         Dim ConStr As String
         ConStr = System.Configuration.ConfigurationManager.ConnectionStrings("pubs").ConnectionString
-        '3)データベースオープン
+        'データベースオープン
         UDA.Open(ConStr)
 
-        '4)DataTableの作成
+        'DataTableの作成
         UDA.GetResultSet("authors", "SELECT au_id,au_fname,au_lname FROM authors")
 
-        '5)データの表示
+        'データの表示
         DataGrid1.DataSource = UDA.DataTables("authors")
 
 
@@ -61,7 +61,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub btnPre_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPre.Click
-        '11)一つ前へ
+        '一つ前へ
         UDA.MovePrevious("authors")
         ' The end check follows the move, so it reflects the position just reached.
         If UDA.BOF("authors") Then
@@ -70,7 +70,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
-        '11)次へ
+        '次へ
         UDA.MoveNext("authors")
         If UDA.EOF("authors") Then
             MsgBox("最後のレコードです")
@@ -79,17 +79,17 @@ Partial Public Class Form1
 
 
     Private Sub btnFirst_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFirst.Click
-        '10)最初のインデックスへ
+        '最初のインデックスへ
         UDA.MoveFirst("authors")
     End Sub
 
     Private Sub btnLast_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLast.Click
-        '10)最後のインデックスへ
+        '最後のインデックスへ
         UDA.MoveLast("authors")
     End Sub
 
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        '14)データベースからの切断
+        'データベースからの切断
 
         If btnConnect.Enabled = False Then
 
